@@ -170,11 +170,11 @@ Public Class cLog
 		End Set
 	End Property
 
-	Public Property LogFileName() As Integer
+	Public Property LogFileName() As String
 		Get
 			Return mvarLogFileName
 		End Get
-		Set(ByVal value As Integer)
+		Set(ByVal value As String)
 			mvarLogFileName = value
 		End Set
 	End Property
@@ -633,8 +633,10 @@ Public Class cLog
 			Dim strDBInsert As Boolean = False
 
 			'Check Logger maximum File Size contraints and if file size is more than have maxlimit then close current file and reopen new one.
+			' The name is cleared so that OpenLog builds a new one and starts a new file.
 			If (mvarMaxFileSizeInKB > 0) And (intCurrentFileLength >= mvarMaxFileSizeInKB) Then
 				CloseLog()
+				mvarLogFileName = ""
 				OpenLog()
 			End If
 
