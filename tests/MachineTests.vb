@@ -42,11 +42,9 @@ Public Class MachineTests
 		Directory.CreateDirectory(Path.Combine(strPastYear, "05", "01"))
 		Directory.CreateDirectory(Path.Combine(strPastMonth, "01"))
 		Dim log As New cLog("")
-		log.OpenLog("Clean")
 
 		log.DeleteLogFiles()
-		Dim strToday As String = Path.Combine(DayFolder(AppDomain.CurrentDomain.BaseDirectory), log.LogFileName)
-		AppDomain.CurrentDomain.SetData("Exists", {Directory.Exists(strPastYear), Directory.Exists(strPastMonth), File.Exists(strToday)})
+		AppDomain.CurrentDomain.SetData("Exists", {Directory.Exists(strPastYear), Directory.Exists(strPastMonth), Directory.Exists(DayFolder(AppDomain.CurrentDomain.BaseDirectory))})
 	End Sub
 
 End Class

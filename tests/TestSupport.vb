@@ -8,6 +8,14 @@ Module TestSupport
 		Return Path.Combine(Path.GetTempPath(), "solraTraTests", Guid.NewGuid().ToString("N"))
 	End Function
 
+	''' <summary>A port of 127.0.0.1 that nothing listens on now.</summary>
+	Function FreePort() As Integer
+		Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+		listener.Start()
+		FreePort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+		listener.Stop()
+	End Function
+
 	Function DayFolder(ByVal strFolder As String) As String
 		Return Path.Combine(strFolder, "Log", Today.ToString("yyyy"), Today.ToString("MM"), Today.ToString("dd"))
 	End Function

@@ -32,10 +32,12 @@ Public Class HTTPEmailWizard
 	Public Property ProxyUserName As String = ""
 	Public Property ProxyPassword As String = ""
 
-	Private ReadOnly mAttachments As New List(Of String)
+	Private ReadOnly mAttachments As New Dictionary(Of String, Byte())
 
+	''' <summary>Takes the file as it is now, under its own name.</summary>
 	Public Sub AttachFile(ByVal strPath As String)
-		mAttachments.Add(strPath)
+		' The library's callers give Windows paths, so a backslash also ends a folder name.
+		mAttachments(strPath.Split("\"c, "/"c).Last()) = File.ReadAllBytes(strPath)
 	End Sub
 
 	''' <summary>
@@ -54,10 +56,8 @@ Public Class HTTPEmailWizard
 			For Each field In fields
 				WritePart(content, strBoundary, "name=""" & field.Key & """", Encoding.UTF8.GetBytes(field.Value))
 			Next
-			For Each strPath In mAttachments
-				' The library's callers give Windows paths, so a backslash also ends a folder name.
-				Dim strName As String = strPath.Split("\"c, "/"c).Last()
-				WritePart(content, strBoundary, "name=""attachment""; filename=""" & strName & """", File.ReadAllBytes(strPath))
+			For Each attachment In mAttachments
+				WritePart(content, strBoundary, "name=""attachment""; filename=""" & attachment.Key & """", attachment.Value)
 			Next
 			Dim closing As Byte() = Encoding.ASCII.GetBytes("--" & strBoundary & "--" & vbCrLf)
 			content.Write(closing, 0, closing.Length)
