@@ -30,17 +30,6 @@ Public Class LogFileTests
 	End Sub
 
 	<Fact>
-	Public Sub DisabledLogOpensAndWritesNothing()
-		Dim strFolder As String = NewFolder()
-		Dim log As New cLog(strFolder)
-		log.DisabledLog = True
-		Assert.Null(log.OpenLog("Off"))
-		log.WriteToLog("Module", "Procedure", "Not written", "Info")
-		Assert.Empty(Directory.GetFiles(DayFolder(strFolder)))
-		Assert.Empty(RecentFiles(strFolder))
-	End Sub
-
-	<Fact>
 	Public Sub DailyReopenAppendsUnderOneHeader()
 		Dim strFolder As String = NewFolder()
 		For Each strRun In {"first run", "second run"}
@@ -128,7 +117,7 @@ Public Class LogFileTests
 	End Sub
 
 	<Fact>
-	Public Sub ImportanceAboveLogLevelIsNotWritten()
+	Public Sub ImportanceAboveLogLevelAndDisabledLogWriteNothing()
 		Dim strFolder As String = NewFolder()
 		Dim log As New cLog(strFolder)
 		log.OpenLog("Level")
@@ -136,9 +125,14 @@ Public Class LogFileTests
 		log.LogLevel = cLog.LogLevels.Medium
 		log.WriteToLog("M", "P", "Medium", "Info", intImportance:=2)
 		log.WriteToLog("M", "P", "High", "Info", intImportance:=3)
+		log.DisabledLog = True
+		log.WriteToLog("M", "P", "Disabled", "Info")
+		Assert.Null(log.OpenLog("Off"))
 
 		Dim entries As XmlNodeList = ReadLog(log, strFolder).GetElementsByTagName("d")
 		Assert.Equal({"Message: Medium"}, entries.Cast(Of XmlNode).Select(Function(n) n.InnerText))
+		Assert.Single(Directory.GetFiles(DayFolder(strFolder)))
+		Assert.Single(RecentFiles(strFolder))
 	End Sub
 
 	<Fact>
