@@ -91,7 +91,7 @@ Friend Class TdsSession
 						SkipHeaders(request)
 						Dim answer As New BinaryWriter(New MemoryStream())
 						Execute(Encoding.Unicode.GetString(request.ReadBytes(message.Length)), {}, answer, DONE)
-						Send(answer)
+						Send(Written(answer))
 					Case RPCREQUEST
 						Send(CallProcedure(request))
 					Case TRANSACTIONMANAGER
@@ -146,9 +146,10 @@ Friend Class TdsSession
 		Loop
 	End Sub
 
-	Private Sub Send(ByVal answer As BinaryWriter)
-		Send(CType(answer.BaseStream, MemoryStream).ToArray())
-	End Sub
+	''' <summary>What was written to a writer over a MemoryStream.</summary>
+	Private Shared Function Written(ByVal writer As BinaryWriter) As Byte()
+		Return CType(writer.BaseStream, MemoryStream).ToArray()
+	End Function
 
 	Private Shared Sub SkipHeaders(ByVal request As BinaryReader)
 		request.BaseStream.Position = request.ReadUInt32()
@@ -178,9 +179,9 @@ Friend Class TdsSession
 		ack.Write(New Byte() {1, &H74, 0, 0, 4})
 		WriteBVarChar(ack, "SQL Server stand-in")
 		ack.Write(New Byte() {15, 0, 7, &HD0})
-		answer.Write(Token(&HAD, CType(ack.BaseStream, MemoryStream).ToArray()))
+		answer.Write(Token(&HAD, Written(ack)))
 		WriteDone(answer, DONE, 0, 0)
-		Return CType(answer.BaseStream, MemoryStream).ToArray()
+		Return Written(answer)
 	End Function
 
 	''' <summary>
@@ -201,7 +202,7 @@ Friend Class TdsSession
 			info.Write(CUShort(pair.Value.Length))
 			info.Write(pair.Value)
 		Next
-		Dim targetInfo As Byte() = CType(info.BaseStream, MemoryStream).ToArray()
+		Dim targetInfo As Byte() = Written(info)
 		Dim targetName As Byte() = Encoding.Unicode.GetBytes("DOMAIN")
 
 		Dim challenge As New BinaryWriter(New MemoryStream())
@@ -226,7 +227,7 @@ Friend Class TdsSession
 
 		Dim ntlmOid As Byte() = {&H2B, 6, 1, 4, 1, &H82, &H37, 2, 2, &HA}
 		Return Der(&HA1, Der(&H30, Der(&HA0, Der(&HA, {1})).Concat(Der(&HA1, Der(6, ntlmOid))).Concat(
-			Der(&HA2, Der(4, CType(challenge.BaseStream, MemoryStream).ToArray()))).ToArray()))
+			Der(&HA2, Der(4, Written(challenge)))).ToArray()))
 	End Function
 
 	''' <summary>A DER element: tag, length, content.</summary>
@@ -300,7 +301,7 @@ Friend Class TdsSession
 			WriteBVarChar(message, "STANDIN")
 			WriteBVarChar(message, "")
 			message.Write(1)
-			answer.Write(Token(&HAA, CType(message.BaseStream, MemoryStream).ToArray()))
+			answer.Write(Token(&HAA, Written(message)))
 			WriteDone(answer, bytDone, DONE_ERROR, 0)
 			Return False
 		End Try
@@ -351,7 +352,7 @@ Friend Class TdsSession
 			answer.Write(intHandle)
 		End If
 		WriteDone(answer, DONEPROC, If(blnDone, 0US, DONE_ERROR), 0)
-		Return CType(answer.BaseStream, MemoryStream).ToArray()
+		Return Written(answer)
 	End Function
 
 	''' <summary>An RPC parameter's value: INTN, DATETIMN or NVARCHAR (also as PLP).</summary>
@@ -402,7 +403,7 @@ Friend Class TdsSession
 				answer.Write(Token(&HE3, New Byte() {If(intRequest = 7, 9, 10), 0, 8}.Concat(BitConverter.GetBytes(mTransactionId)).ToArray()))
 		End Select
 		WriteDone(answer, DONE, 0, 0)
-		Return CType(answer.BaseStream, MemoryStream).ToArray()
+		Return Written(answer)
 	End Function
 
 End Class
