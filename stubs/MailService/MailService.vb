@@ -26,9 +26,9 @@ Public Module MailService
 				Try
 					Dim stream As NetworkStream = client.GetStream()
 					Dim strAnswer As String = Handle(stream, strOutbox)
+					Dim strText As String = If(strAnswer.StartsWith("200"), "YES", "NO")
 					Dim answer As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 " & strAnswer & vbCrLf & "Content-Type: text/plain" & vbCrLf &
-						"Content-Length: " & If(strAnswer.StartsWith("200"), 3, 2) & vbCrLf & "Connection: close" & vbCrLf & vbCrLf &
-						If(strAnswer.StartsWith("200"), "YES", "NO"))
+						"Content-Length: " & strText.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & strText)
 					stream.Write(answer, 0, answer.Length)
 				Catch ex As Exception
 					Console.WriteLine("Request failed: " & ex.Message)
