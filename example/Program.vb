@@ -7,7 +7,7 @@ Module Program
 		Dim strFolder As String = Path.GetFullPath(If(args.Length > 0, args(0), "."))
 		Dim log As cLog
 		If args.Length > 2 AndAlso args(1) = "db" Then
-			' Windows sign-in; the constructor asks for a user and password all the same.
+			' The stand-in's README line starts it with this login.
 			log = New cLog(strFolder, "Example", "1.0", True, DatabaseServer:=args(2), DatabaseName:="Logs", DatabaseUser:="logger", DatabasePassword:="secret")
 			log.WriteToDatabase = True
 			CreateLoggerTable(log.DatabaseConnectionString)

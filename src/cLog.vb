@@ -355,8 +355,6 @@ Public Class cLog
 					mvarDatabaseName = DatabaseName
 				End If
 
-				' User and password are required here, but the connection string built below
-				' uses Windows integrated security and does not contain them.
 				If String.IsNullOrEmpty(DatabaseUser) Then
 					Throw New System.Exception("DatabaseUser is empty")
 				Else
@@ -369,9 +367,9 @@ Public Class cLog
 					mvarDatabasePassword = DatabasePassword
 				End If
 
-				'Create Connection String to Establish Connection with Database with Sql Server Integrated Security
-				mvarXMLLoggerDatabaseConnectionString = "Server = " + mvarDatabaseServer + ";" & "Database=" & mvarDatabaseName & ";" & "Trusted_Connection=True"
-				mvarLog4NetSQLConnectionString = "Server = " + mvarDatabaseServer + ";" & "Database=" & mvarDatabaseName & ";" & "Trusted_Connection=True"
+				'Create Connection String to Establish Connection with Database with the SQL Server login
+				mvarXMLLoggerDatabaseConnectionString = New SqlConnectionStringBuilder With {.DataSource = mvarDatabaseServer, .InitialCatalog = mvarDatabaseName, .UserID = mvarDatabaseUser, .Password = mvarDatabasePassword}.ConnectionString
+				mvarLog4NetSQLConnectionString = mvarXMLLoggerDatabaseConnectionString
 
 				' Initialize Log4Net Configuration with constructed Log4Net Connection String.
 				If Not InitializeLog4Net(mvarLog4NetSQLConnectionString) Then
@@ -649,6 +647,7 @@ Public Class cLog
 			strImplementation = ReplaceXMLKeywords(strImplementation)
 			strCustomer = ReplaceXMLKeywords(strCustomer)
 			strUser = ReplaceXMLKeywords(strUser)
+			strMessage = ReplaceXMLKeywords(strMessage)
 
 			' "[blank]" marks a field the caller left empty. The branches below use it to tell
 			' supplied fields from missing ones, and the stored entry shows a visible
@@ -686,10 +685,6 @@ Public Class cLog
 			Else
 				strMessage = "Message: " & strMessage
 			End If
-
-			' This is the only escaping the caller's message text gets before it goes into the
-			' <d> element, log4net and the database.
-			strMessage = ReplaceXMLKeywords(strMessage)
 
 			' The date comes from Today and the time, with milliseconds, from Now. Only the
 			' time goes into the file entry; the database row gets both joined as text.
@@ -919,14 +914,14 @@ Public Class cLog
 		End Select
 
 		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>OS</td><td style='font-family:verdana; font-size:8pt'>" & strOSName & "</td></tr>"
-		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Windows Version</td><td style='font-family:verdana; font-size:8pt'>" & mVerInfo.Major.ToString() + "." + mVerInfo.Minor.ToString() & "</td></tr>"
-		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Build</td><td style='font-family:verdana; font-size:8pt'>" & mVerInfo.Build.ToString() & "</td></tr>"
+		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Windows Version</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.Version.Major.ToString() + "." + mVersion.Version.Minor.ToString() & "</td></tr>"
+		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Build</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.Version.Build.ToString() & "</td></tr>"
 		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Service Pack</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.ServicePack & "</td></tr>"
 
 		Dim strFromEmail As String = ""
 		Dim mNodeList As XmlNodeList = mvarLogFileDOM.SelectNodes("//RecentLogFiles/File")
 		If strFromEmail.Length = 0 Then
-			strFromEmail = "<" & System.Windows.Forms.Application.ProductName & strAppVersion & "@vendor.example" & ">"
+			strFromEmail = "<" & System.Windows.Forms.Application.ProductName.Replace(" ", "") & strAppVersion & "@vendor.example" & ">"
 		End If
 		Dim msgMail As New System.Net.Mail.MailMessage(strFromEmail, MAILTO, "Log File Generated from " & System.Windows.Forms.Application.ProductName & " " & strAppVersion, strtmpMessage)
 
@@ -985,8 +980,8 @@ Public Class cLog
 		End Select
 
 		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>OS</td><td style='font-family:verdana; font-size:8pt'>" & strOSName & "</td></tr>"
-		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Windows Version</td><td style='font-family:verdana; font-size:8pt'>" & mVerInfo.Major.ToString() + "." + mVerInfo.Minor.ToString & "</td></tr>"
-		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Build</td><td style='font-family:verdana; font-size:8pt'>" & mVerInfo.Build.ToString() & "</td></tr>"
+		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Windows Version</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.Version.Major.ToString() + "." + mVersion.Version.Minor.ToString & "</td></tr>"
+		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Build</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.Version.Build.ToString() & "</td></tr>"
 		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Service Pack</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.ServicePack & "</td></tr>"
 
 		Dim strFromEmail As String = ""
@@ -996,7 +991,7 @@ Public Class cLog
 
 		Dim mNodeList As XmlNodeList = mvarLogFileDOM.SelectNodes("//RecentLogFiles/File")
 		If strFromEmail.Length = 0 Then
-			strFromEmail = "<" & System.Windows.Forms.Application.ProductName & strAppVersion & "@vendor.example" & ">"
+			strFromEmail = "<" & System.Windows.Forms.Application.ProductName.Replace(" ", "") & strAppVersion & "@vendor.example" & ">"
 		End If
 		Dim msgMail As New System.Net.Mail.MailMessage(strFromEmail, MAILTO, "Log File Generated From " & System.Windows.Forms.Application.ProductName & " " & strAppVersion, _
 		strtmpMessage)
@@ -1106,8 +1101,9 @@ Public Class cLog
 				mvarFileNamePrefix = strFileNamePrefix.Trim
 			End If
 
+			Dim strFileNameSuffix As String = ""
 			If mvarFileNameSuffix.Trim.Length > 0 Then
-				mvarFileNameSuffix = "_" & mvarFileNameSuffix
+				strFileNameSuffix = "_" & mvarFileNameSuffix
 			End If
 
 			' The name is built only while mvarLogFileName is empty, so the first open fixes
@@ -1116,56 +1112,54 @@ Public Class cLog
 			If mvarLogFrequency = FileFrequency.Daily Then
 				If mvarLogFileName.Trim.Length = 0 Then
 					If mvarFileNamePrefix.Trim.Length > 0 Then
-						mvarLogFileName = mvarFileNamePrefix & "_" & System.DateTime.Now.ToString("yyyy_MM_dd") & mvarFileNameSuffix & ".xml"
+						mvarLogFileName = mvarFileNamePrefix & "_" & System.DateTime.Now.ToString("yyyy_MM_dd") & strFileNameSuffix & ".xml"
 					Else
-						mvarLogFileName = System.Windows.Forms.Application.ProductName.Replace(" ", "") & "_" & System.DateTime.Now.ToString("yyyy_MM_dd") & mvarFileNameSuffix & ".xml"
+						mvarLogFileName = System.Windows.Forms.Application.ProductName.Replace(" ", "") & "_" & System.DateTime.Now.ToString("yyyy_MM_dd") & strFileNameSuffix & ".xml"
 					End If
 				End If
 				mvarstrFileName = mvarCompleteLogFolderPath + "\" + mvarLogFileName
-				' The previous session left "</Log>" at the end of the file. It is stripped
-				' here so this session's lines land inside the same root element, and the
-				' header below is skipped.
-				If File.Exists(mvarstrFileName) Then
-					' file already exists
-					blnLogFileAlreadExist = True
-
-					' Remove end tag from log file
-					Dim reader As New StreamReader(mvarstrFileName)
-					Dim strOpenLog As String
-					strOpenLog = reader.ReadToEnd()
-					reader.Close()
-					If strOpenLog.IndexOf("</Log>") > -1 Then
-						strOpenLog = strOpenLog.Replace("</Log>", "").TrimEnd
-					End If
-
-					Dim SW As New StreamWriter(mvarstrFileName)
-					SW.Write(strOpenLog)
-					SW.Close()
-
-				End If
-
 			ElseIf mvarLogFrequency = FileFrequency.AppStart Then
 				' Per-run names carry the time to the millisecond, as in
 				' App_yyyy_MM_dd_HH_mm_ss_fff.xml, so separate runs get separate files. Spaces
 				' are removed from the product name.
 				If mvarLogFileName.Trim.Length = 0 Then
 					If mvarFileNamePrefix.Trim.Length > 0 Then
-						mvarLogFileName = mvarFileNamePrefix & System.DateTime.Now.ToString("_yyyy_MM_dd_HH_mm_ss_fff") & mvarFileNameSuffix & ".xml"
+						mvarLogFileName = mvarFileNamePrefix & System.DateTime.Now.ToString("_yyyy_MM_dd_HH_mm_ss_fff") & strFileNameSuffix & ".xml"
 					Else
-						mvarLogFileName = System.Windows.Forms.Application.ProductName.Replace(" ", "") & System.DateTime.Now.ToString("_yyyy_MM_dd_HH_mm_ss_fff") & mvarFileNameSuffix & ".xml"
+						mvarLogFileName = System.Windows.Forms.Application.ProductName.Replace(" ", "") & System.DateTime.Now.ToString("_yyyy_MM_dd_HH_mm_ss_fff") & strFileNameSuffix & ".xml"
 					End If
 				End If
 				mvarstrFileName = mvarCompleteLogFolderPath + "\" + mvarLogFileName
 			End If
 
+			' An earlier session, or this one before CloseLog (as when sending e-mail), left
+			' "</Log>" at the end of the file. It is stripped here so the new lines land inside
+			' the same root element, and the header below is skipped.
+			If File.Exists(mvarstrFileName) Then
+				' file already exists
+				blnLogFileAlreadExist = True
+
+				' Remove end tag from log file
+				Dim reader As New StreamReader(mvarstrFileName)
+				Dim strOpenLog As String
+				strOpenLog = reader.ReadToEnd()
+				reader.Close()
+				If strOpenLog.IndexOf("</Log>") > -1 Then
+					strOpenLog = strOpenLog.Replace("</Log>", "").TrimEnd
+				End If
+
+				Dim SW As New StreamWriter(mvarstrFileName)
+				SW.Write(strOpenLog)
+				SW.Close()
+
+			End If
+
 			' File.AppendText creates the file when it is missing. A <Log> header and a
-			' recent-files entry are written for a new file and on every AppStart open. An
-			' existing daily file already has its header, so only a new "Log opened at" line
-			' is added inside the existing root.
+			' recent-files entry are written for a new file. An existing file already has its
+			' header, so only a new "Log opened at" line is added inside the existing root.
 			mvarTextWriterTS = File.AppendText(mvarstrFileName)
 			' Add a start tag for the XML file if file is not already exist
-			' or frequency set to app start
-			If blnLogFileAlreadExist = False Or mvarLogFrequency = FileFrequency.AppStart Then
+			If blnLogFileAlreadExist = False Then
 				' Write to the recent files Log Helper
 				RecentFileEntry()
 				Dim AppProduct As String = System.Windows.Forms.Application.ProductVersion
@@ -1213,6 +1207,7 @@ Public Class cLog
 
 			If Not objRegistry Is Nothing Then
 				GetRegistryValue = objRegistry.GetValue(strSubKey, objDefaultValue)
+				objRegistry.Close()
 			End If
 
 		Catch exfwd As Exception
@@ -1337,8 +1332,8 @@ Public Class cLog
 					Throw New System.Exception("DatabasePassword is empty")
 				End If
 				' Construct Actual Connection String and Log4Net Connection String here with Actual Database Name
-				mvarXMLLoggerDatabaseConnectionString = "Server = " + mvarDatabaseServer + ";" & "Database=" & mvarDatabaseName & ";" & "Trusted_Connection=True"
-				mvarLog4NetSQLConnectionString = "Server = " + mvarDatabaseServer + ";" & "Database=" & mvarDatabaseName & ";" & "Trusted_Connection=True"
+				mvarXMLLoggerDatabaseConnectionString = New SqlConnectionStringBuilder With {.DataSource = mvarDatabaseServer, .InitialCatalog = mvarDatabaseName, .UserID = mvarDatabaseUser, .Password = mvarDatabasePassword}.ConnectionString
+				mvarLog4NetSQLConnectionString = mvarXMLLoggerDatabaseConnectionString
 				blnRetValue = True
 			End If
 		Catch exfwd As Exception

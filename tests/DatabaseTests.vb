@@ -12,7 +12,7 @@ Public Class DatabaseTests
 			Dim intPort As Integer = FreePort()
 			Dim strFolder As String = NewFolder()
 			Directory.CreateDirectory(strFolder)
-			Dim service As New Threading.Thread(Sub() SqlServerStandIn.Serve(intPort, Path.Combine(strFolder, "Logs.db"))) With {.IsBackground = True}
+			Dim service As New Threading.Thread(Sub() SqlServerStandIn.Serve(intPort, Path.Combine(strFolder, "Logs.db"), "logger", "secret")) With {.IsBackground = True}
 			service.Start()
 			Server = "127.0.0.1," & intPort
 			ConnectionString = "Server=" & Server & ";Database=Logs;User Id=logger;Password=secret"

@@ -108,12 +108,16 @@ Public Class LogFileTests
 		log.OpenLog("Escape")
 		log.WriteToLog("A<B>", "P&Q", "Say ""hi"" & 'bye' </Log>", "Info")
 		log.WriteToLog("M", "P", "After", "Info")
+		log.WriteToLog("M", "P", "Fields", "Error", strErrorMessage:="Tom & Jerry", strCustomer:="<Cust>")
 
 		Dim entries As XmlNodeList = ReadLog(log, strFolder).GetElementsByTagName("l")
 		Assert.Equal("A<B>", entries(0)("m").InnerText)
 		Assert.Equal("P&Q", entries(0)("p").InnerText)
 		Assert.Equal("Message: Say ""hi"" & 'bye' </Log>", entries(0)("d").InnerText)
 		Assert.Equal("Message: After", entries(1)("d").InnerText)
+		' Fields joined into the message are escaped once, as the message is.
+		Assert.Equal("Message: Fields :::: ErrorStatus: [blank] ::: ErrorMessage:  Tom & Jerry ::: ErrorStackTrace: [blank] :::: Implementation:  [blank] ::: Customer: <Cust> ::: User: [blank]", entries(2)("d").InnerText)
+		Assert.Equal("Tom & Jerry", entries(2)("e").InnerText)
 	End Sub
 
 	<Fact>

@@ -50,9 +50,11 @@ Public Class MailTests
 		Assert.Equal(3, Directory.GetFiles(strMessage).Length)
 		For Each strFile In strFiles
 			Dim strAttached As String = Path.Combine(strMessage, Path.GetFileName(strFile))
-			' The file as it was closed for sending: logging goes on in it afterwards.
-			Assert.StartsWith(File.ReadAllText(strAttached), File.ReadAllText(strFile))
+			' The file as it was closed for sending: logging goes on in it afterwards, inside
+			' the same root.
+			Assert.StartsWith(File.ReadAllText(strAttached).Replace("</Log>", "").TrimEnd(), File.ReadAllText(strFile))
 			Call New XmlDocument().Load(strAttached)
+			Call New XmlDocument().LoadXml(File.ReadAllText(strFile))
 		Next
 	End Sub
 

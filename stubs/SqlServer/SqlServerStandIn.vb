@@ -1,25 +1,25 @@
 ' Stand-in for SQL Server, which can't be had here: a TDS server on a port of 127.0.0.1 that hands
 ' the SQL it is sent to SQLite (Mono.Data.Sqlite) in a database file. It takes only what cLog and
-' log4net send through SqlClient: PRELOGIN without encryption; LOGIN7 with a user and password, or
-' with Windows sign-in (SPNEGO/NTLM, answered with an NTLM challenge; no password is checked); SQL
-' batches; the RPCs sp_executesql, sp_prepexec and sp_execute; and transaction-manager requests.
-' It answers with DONE and the rows affected, a SELECT's rows as NVARCHAR columns, and an error
-' token where SQLite refuses the SQL.
+' log4net send through SqlClient: PRELOGIN without encryption; LOGIN7 with the one SQL Server
+' login it is started with (Windows sign-in and other logins fail as error 18456); SQL batches; the
+' RPCs sp_executesql, sp_prepexec and sp_execute; and transaction-manager requests. It answers with
+' DONE and the rows affected, a SELECT's rows as NVARCHAR columns, and an error token where SQLite
+' refuses the SQL.
 '
-' Usage: mono SqlServerStandIn.exe <port> <SQLite database file>
+' Usage: mono SqlServerStandIn.exe <port> <SQLite database file> <login> <password>
 Public Module SqlServerStandIn
 
 	Public Sub Main(ByVal args As String())
-		Serve(CInt(args(0)), args(1))
+		Serve(CInt(args(0)), args(1), args(2), args(3))
 	End Sub
 
 	''' <summary>Serves each connection on a thread of its own until the process ends.</summary>
-	Public Sub Serve(ByVal intPort As Integer, ByVal strDatabaseFile As String)
+	Public Sub Serve(ByVal intPort As Integer, ByVal strDatabaseFile As String, ByVal strLogin As String, ByVal strPassword As String)
 		Dim listener As New TcpListener(IPAddress.Loopback, intPort)
 		listener.Start()
 		Console.WriteLine("SQL Server stand-in on 127.0.0.1," & intPort & ", database " & strDatabaseFile)
 		Do
-			Dim session As New TdsSession(listener.AcceptTcpClient(), strDatabaseFile)
+			Dim session As New TdsSession(listener.AcceptTcpClient(), strDatabaseFile, strLogin, strPassword)
 			Dim worker As New Threading.Thread(AddressOf session.Run) With {.IsBackground = True}
 			worker.Start()
 		Loop
@@ -36,7 +36,6 @@ Friend Class TdsSession
 	Private Const TABULARRESULT As Byte = 4
 	Private Const TRANSACTIONMANAGER As Byte = 14
 	Private Const LOGIN7 As Byte = 16
-	Private Const SSPIMESSAGE As Byte = 17
 	Private Const PRELOGIN As Byte = 18
 
 	' Tokens and DONE status bits
@@ -53,12 +52,16 @@ Friend Class TdsSession
 	Private ReadOnly mClient As TcpClient
 	Private ReadOnly mStream As NetworkStream
 	Private ReadOnly mDatabase As SqliteConnection
+	Private ReadOnly mLogin As String
+	Private ReadOnly mPassword As String
 	Private mTransaction As SqliteTransaction
 	Private mTransactionId As Long = 0
 	Private ReadOnly mPrepared As New Dictionary(Of Integer, String)
 
-	Public Sub New(ByVal client As TcpClient, ByVal strDatabaseFile As String)
+	Public Sub New(ByVal client As TcpClient, ByVal strDatabaseFile As String, ByVal strLogin As String, ByVal strPassword As String)
 		mClient = client
+		mLogin = strLogin
+		mPassword = strPassword
 		mStream = client.GetStream()
 		mDatabase = New SqliteConnection("Data Source=" & strDatabaseFile)
 	End Sub
@@ -76,17 +79,17 @@ Friend Class TdsSession
 						' VERSION (15.0) and ENCRYPTION (2: not supported), then the terminator.
 						Send({0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
 					Case LOGIN7
-						request.BaseStream.Position = 78
-						Dim intSspiOffset As Integer = request.ReadUInt16()
-						Dim intSspiLength As Integer = request.ReadUInt16()
-						If intSspiLength = 0 Then
+						' User name and password at their offsets 40 and 44; Windows sign-in has neither.
+						Dim strLogin As String = LoginText(message, 40, False)
+						If strLogin = mLogin AndAlso LoginText(message, 44, True) = mPassword Then
 							Send(LoginAck())
 						Else
-							Send(Token(&HED, SpnegoChallenge(message.Skip(intSspiOffset).Take(intSspiLength).ToArray())))
+							Dim answer As New BinaryWriter(New MemoryStream())
+							WriteError(answer, 18456, 14, "Login failed for user '" & strLogin & "'.")
+							WriteDone(answer, DONE, DONE_ERROR, 0)
+							Send(Written(answer))
+							Exit Do
 						End If
-					Case SSPIMESSAGE
-						' The client's NTLM authenticate message: Windows sign-in is not rebuilt.
-						Send(LoginAck())
 					Case SQLBATCH
 						SkipHeaders(request)
 						Dim answer As New BinaryWriter(New MemoryStream())
@@ -185,63 +188,27 @@ Friend Class TdsSession
 	End Function
 
 	''' <summary>
-	''' Answers the client's SPNEGO token, which carries an NTLM negotiate message, with an SPNEGO
-	''' response (accept-incomplete, NTLMSSP) carrying an NTLM challenge.
+	''' A text of LOGIN7 from its offset and length in characters at intAt. The password's bytes
+	''' come with their halves swapped and XOR A5, and are turned back.
 	''' </summary>
-	Private Shared Function SpnegoChallenge(ByVal clientToken As Byte()) As Byte()
-		Dim strToken As String = Encoding.GetEncoding(28591).GetString(clientToken)
-		Dim intNegotiate As Integer = strToken.IndexOf("NTLMSSP" & ChrW(0) & ChrW(1))
-		Dim intClientFlags As UInteger = BitConverter.ToUInt32(clientToken, intNegotiate + 12)
-
-		Dim info As New BinaryWriter(New MemoryStream())
-		For Each pair In {New KeyValuePair(Of UShort, Byte())(2, Encoding.Unicode.GetBytes("DOMAIN")),
-						  New KeyValuePair(Of UShort, Byte())(1, Encoding.Unicode.GetBytes("STANDIN")),
-						  New KeyValuePair(Of UShort, Byte())(7, BitConverter.GetBytes(DateTime.UtcNow.ToFileTimeUtc())),
-						  New KeyValuePair(Of UShort, Byte())(0, {})}
-			info.Write(pair.Key)
-			info.Write(CUShort(pair.Value.Length))
-			info.Write(pair.Value)
-		Next
-		Dim targetInfo As Byte() = Written(info)
-		Dim targetName As Byte() = Encoding.Unicode.GetBytes("DOMAIN")
-
-		Dim challenge As New BinaryWriter(New MemoryStream())
-		challenge.Write(Encoding.ASCII.GetBytes("NTLMSSP" & ChrW(0)))
-		challenge.Write(2UI)
-		challenge.Write(CUShort(targetName.Length))
-		challenge.Write(CUShort(targetName.Length))
-		challenge.Write(56UI)
-		' The client's flags without OEM, with TARGET_INFO.
-		challenge.Write((intClientFlags And Not 2UI) Or &H800000UI)
-		Dim serverChallenge(7) As Byte
-		Dim random As New Random()
-		random.NextBytes(serverChallenge)
-		challenge.Write(serverChallenge)
-		challenge.Write(0UL)
-		challenge.Write(CUShort(targetInfo.Length))
-		challenge.Write(CUShort(targetInfo.Length))
-		challenge.Write(CUInt(56 + targetName.Length))
-		challenge.Write(New Byte() {10, 0, &H63, &H45, 0, 0, 0, 15})
-		challenge.Write(targetName)
-		challenge.Write(targetInfo)
-
-		Dim ntlmOid As Byte() = {&H2B, 6, 1, 4, 1, &H82, &H37, 2, 2, &HA}
-		Return Der(&HA1, Der(&H30, Der(&HA0, Der(&HA, {1})).Concat(Der(&HA1, Der(6, ntlmOid))).Concat(
-			Der(&HA2, Der(4, Written(challenge)))).ToArray()))
+	Private Shared Function LoginText(ByVal message As Byte(), ByVal intAt As Integer, ByVal blnPassword As Boolean) As String
+		Dim text As Byte() = message.Skip(BitConverter.ToUInt16(message, intAt)).Take(2 * BitConverter.ToUInt16(message, intAt + 2)).ToArray()
+		If blnPassword Then text = text.Select(Function(b) CByte((((b Xor &HA5) And &HF) << 4) Or ((b Xor &HA5) >> 4))).ToArray()
+		Return Encoding.Unicode.GetString(text)
 	End Function
 
-	''' <summary>A DER element: tag, length, content.</summary>
-	Private Shared Function Der(ByVal bytTag As Byte, ByVal content As Byte()) As Byte()
-		Dim length As Byte()
-		If content.Length < 128 Then
-			length = {CByte(content.Length)}
-		ElseIf content.Length < 256 Then
-			length = {&H81, CByte(content.Length)}
-		Else
-			length = {&H82, CByte(content.Length >> 8), CByte(content.Length And &HFF)}
-		End If
-		Return {bytTag}.Concat(length).Concat(content).ToArray()
-	End Function
+	''' <summary>An ERROR token with the number, class and text.</summary>
+	Private Shared Sub WriteError(ByVal answer As BinaryWriter, ByVal intNumber As Integer, ByVal bytClass As Byte, ByVal strText As String)
+		Dim message As New BinaryWriter(New MemoryStream())
+		message.Write(intNumber)
+		message.Write(New Byte() {1, bytClass})
+		message.Write(CUShort(strText.Length))
+		message.Write(Encoding.Unicode.GetBytes(strText))
+		WriteBVarChar(message, "STANDIN")
+		WriteBVarChar(message, "")
+		message.Write(1)
+		answer.Write(Token(&HAA, Written(message)))
+	End Sub
 
 	''' <summary>Runs SQL with its parameters and writes its rows or count, or the error.</summary>
 	Private Function Execute(ByVal strSql As String, ByVal parameters As IEnumerable(Of KeyValuePair(Of String, Object)), ByVal answer As BinaryWriter, ByVal bytDone As Byte) As Boolean
@@ -293,15 +260,7 @@ Friend Class TdsSession
 			End Using
 			Return True
 		Catch ex As Exception
-			Dim message As New BinaryWriter(New MemoryStream())
-			message.Write(50000)
-			message.Write(New Byte() {1, 16})
-			message.Write(CUShort(ex.Message.Length))
-			message.Write(Encoding.Unicode.GetBytes(ex.Message))
-			WriteBVarChar(message, "STANDIN")
-			WriteBVarChar(message, "")
-			message.Write(1)
-			answer.Write(Token(&HAA, Written(message)))
+			WriteError(answer, 50000, 16, ex.Message)
 			WriteDone(answer, bytDone, DONE_ERROR, 0)
 			Return False
 		End Try
