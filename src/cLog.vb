@@ -851,7 +851,7 @@ Public Class cLog
 
 			OpenLog()
 
-			xEmail.Send("http://www.vendor.example/programs/xmlhttpemail/SendHTTPEmail05.aspx", "DOMAIN\USER_PLACEHOLDER", "PASSWORD_PLACEHOLDER")
+			xEmail.Send("https://www.vendor.example/programs/xmlhttpemail/SendHTTPEmail05.aspx", "DOMAIN\USER_PLACEHOLDER", "PASSWORD_PLACEHOLDER")
 
 		Catch exfwd As Exception
 			If mvarbRaiseError Then Throw New System.Exception(exfwd.Message)

@@ -1,8 +1,10 @@
 ' Stand-in for the HTTP mail service that cLog sends its log files to, which can't be had here.
-' It listens on a port of 127.0.0.1, also as a proxy (an absolute URI in the request line), takes
-' the multipart/form-data that HTTPEmailWizard.Send posts to the service's path, and stores each
-' message with its attached files in a folder of the outbox. It answers "YES" once the message is
-' stored, and an error status with "NO" to what it can't take.
+' It listens on a port of 127.0.0.1 as the proxy to the service: a CONNECT opens a tunnel in which
+' it speaks TLS as www.vendor.example (certificate and key in www.vendor.example.pfx beside it).
+' There it takes the multipart/form-data that HTTPEmailWizard.Send posts to the service's path,
+' and stores each message with its attached files in a folder of the outbox. It answers "YES" once
+' the message is stored, and an error status with "NO" to what it can't take, such as a message
+' sent in plain text.
 '
 ' Usage: mono MailService.exe <port> <outbox folder>
 Public Module MailService
@@ -11,6 +13,8 @@ Public Module MailService
 
 	' Latin-1 maps each byte to one character and back, so the posted files keep their bytes.
 	Private ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)
+
+	Private ReadOnly Certificate As New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "www.vendor.example.pfx"), "")
 
 	Public Sub Main(ByVal args As String())
 		Serve(CInt(args(0)), args(1))
@@ -24,8 +28,16 @@ Public Module MailService
 		Do
 			Using client As TcpClient = listener.AcceptTcpClient()
 				Try
-					Dim stream As NetworkStream = client.GetStream()
-					Dim strAnswer As String = Handle(stream, strOutbox)
+					Dim stream As Stream = client.GetStream()
+					Dim strAnswer As String = Handle(stream, strOutbox, False)
+					If strAnswer = "CONNECT" Then
+						Dim tunnel As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
+						stream.Write(tunnel, 0, tunnel.Length)
+						Dim tls As New Security.SslStream(stream)
+						tls.AuthenticateAsServer(Certificate)
+						stream = tls
+						strAnswer = Handle(stream, strOutbox, True)
+					End If
 					Dim strText As String = If(strAnswer.StartsWith("200"), "YES", "NO")
 					Dim answer As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 " & strAnswer & vbCrLf & "Content-Type: text/plain" & vbCrLf &
 						"Content-Length: " & strText.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & strText)
@@ -37,8 +49,11 @@ Public Module MailService
 		Loop
 	End Sub
 
-	''' <summary>Reads one request, stores the message it carries and gives the status line.</summary>
-	Private Function Handle(ByVal stream As Stream, ByVal strOutbox As String) As String
+	''' <summary>
+	''' Reads one request, stores the message it carries and gives the status line, or "CONNECT"
+	''' for a proxy's request to open a tunnel.
+	''' </summary>
+	Private Function Handle(ByVal stream As Stream, ByVal strOutbox As String, ByVal blnTls As Boolean) As String
 		Dim strHead As String = ""
 		Do Until strHead.EndsWith(vbCrLf & vbCrLf)
 			Dim intByte As Integer = stream.ReadByte()
@@ -51,6 +66,7 @@ Public Module MailService
 		For Each strLine In strLines.Skip(1)
 			headers(strLine.Substring(0, strLine.IndexOf(":"c))) = strLine.Substring(strLine.IndexOf(":"c) + 1).Trim()
 		Next
+		If strRequest(0) = "CONNECT" Then Return "CONNECT"
 
 		Dim body(CInt(If(headers.ContainsKey("Content-Length"), headers("Content-Length"), "0")) - 1) As Byte
 		Dim intRead As Integer = 0
@@ -60,10 +76,8 @@ Public Module MailService
 			intRead += intCount
 		Loop
 
-		' As a proxy the request line holds the whole URI: only its path counts.
-		Dim strPath As String = strRequest(1)
-		If strPath.StartsWith("http://") Then strPath = strPath.Substring(strPath.IndexOf("/"c, 7))
-		If strPath <> SERVICEPATH Then Return "404 Not Found"
+		If Not blnTls Then Return "403 Forbidden"
+		If strRequest(1) <> SERVICEPATH Then Return "404 Not Found"
 		If strRequest(0) <> "POST" Then Return "405 Method Not Allowed"
 		Dim strType As String = If(headers.ContainsKey("Content-Type"), headers("Content-Type"), "")
 		If Not strType.StartsWith("multipart/form-data; boundary=") Then Return "415 Unsupported Media Type"
