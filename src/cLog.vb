@@ -66,7 +66,7 @@ Public Class cLog
 	Private mvarFileNamePrefix As String = ""
 	Private mvarFileNameSuffix As String = ""
 	Private mvarCompleteLogFolderPath As String = ""
-	Private mvarLogFileDOM As XmlDocument
+	Private mvarRecentFilesDOM As XmlDocument
 	Private mvarWriteToDatabase As Boolean = False
 	Private mvarXMLLoggerDatabaseConnectionString As String = ""
 	Private mvarLogFileName As String = ""
@@ -284,18 +284,18 @@ Public Class cLog
 				Directory.CreateDirectory(mvarCompleteLogFolderPath)
 			End If
 
-			mvarLogFileDOM = New XmlDocument()
+			mvarRecentFilesDOM = New XmlDocument()
 
 			' A missing recent-files list is created empty before loading, so the Load below
 			' fails only on an unreadable or malformed file. The dated folder created above
 			' ensures the \Log folder exists for this save.
 			If Not File.Exists(mstrRecentFilesPath) Then
-				mvarLogFileDOM.LoadXml("<?xml version='1.0' encoding='UTF-8'?><RecentLogFiles/>")
-				mvarLogFileDOM.Save(mstrRecentFilesPath)
+				mvarRecentFilesDOM.LoadXml("<?xml version='1.0' encoding='UTF-8'?><RecentLogFiles/>")
+				mvarRecentFilesDOM.Save(mstrRecentFilesPath)
 			End If
 
 			Try
-				mvarLogFileDOM.Load(mstrRecentFilesPath)
+				mvarRecentFilesDOM.Load(mstrRecentFilesPath)
 			Catch exIComp As System.Exception
 				' RaiseError can only be set after construction, so it is False here. Any
 				' failure leaves the instance with only the fields set so far.
@@ -390,15 +390,15 @@ Public Class cLog
 				Directory.CreateDirectory(mvarCompleteLogFolderPath)
 			End If
 
-			mvarLogFileDOM = New XmlDocument()
+			mvarRecentFilesDOM = New XmlDocument()
 
 			If Not File.Exists(mstrRecentFilesPath) Then
-				mvarLogFileDOM.LoadXml("<?xml version='1.0' encoding='UTF-8'?><RecentLogFiles/>")
-				mvarLogFileDOM.Save(mstrRecentFilesPath)
+				mvarRecentFilesDOM.LoadXml("<?xml version='1.0' encoding='UTF-8'?><RecentLogFiles/>")
+				mvarRecentFilesDOM.Save(mstrRecentFilesPath)
 			End If
 
 			Try
-				mvarLogFileDOM.Load(mstrRecentFilesPath)
+				mvarRecentFilesDOM.Load(mstrRecentFilesPath)
 			Catch exIComp As System.Exception
 				If mvarbRaiseError Then Throw New System.Exception(exIComp.Message)
 			End Try
@@ -420,7 +420,7 @@ Public Class cLog
 			If Not mvarbLogClosed Then
 				CloseLog()
 			End If
-			mvarLogFileDOM = Nothing
+			mvarRecentFilesDOM = Nothing
 		End If
 		mvarbDisposed = True
 
@@ -476,8 +476,8 @@ Public Class cLog
 		Dim MyFileElement As System.Xml.XmlElement
 
 		Try
-			MyElement = mvarLogFileDOM.DocumentElement
-			MyFileElement = mvarLogFileDOM.CreateElement("File")
+			MyElement = mvarRecentFilesDOM.DocumentElement
+			MyFileElement = mvarRecentFilesDOM.CreateElement("File")
 			MyFileElement.InnerText = mvarstrFileName
 
 			MyElement.AppendChild(MyFileElement)
@@ -489,7 +489,7 @@ Public Class cLog
 
 			' The list is saved after every change so it outlasts the process. The send
 			' methods read the newest names from it.
-			mvarLogFileDOM.Save(mstrRecentFilesPath)
+			mvarRecentFilesDOM.Save(mstrRecentFilesPath)
 
 		Catch exfwd As Exception
 			If mvarbRaiseError Then Throw New System.Exception(exfwd.Message)
@@ -519,8 +519,8 @@ Public Class cLog
 				' mvarTextWriterTS must be open here. With no open log the Close call fails
 				' and the caller's entry is not written.
 				mvarTextWriterTS.Close()
-			Catch mvarTextWriterTS_Close As Exception
-				Throw New System.Exception(mvarTextWriterTS_Close.Message)
+			Catch exClose As Exception
+				Throw New System.Exception(exClose.Message)
 			End Try
 
 			Dim reader As New StreamReader(mvarstrFileName)
@@ -628,7 +628,7 @@ Public Class cLog
 			'declare these strings so that there are blanks stored in the xml log file
 			Dim strblanked As String = "[blank]"
 			Dim strmachine As String = System.Environment.MachineName
-			Dim strDBInsert As Boolean = False
+			Dim blnDBInsert As Boolean = False
 
 			'Check Logger maximum File Size contraints and if file size is more than have maxlimit then close current file and reopen new one.
 			' The name is cleared so that OpenLog builds a new one and starts a new file.
@@ -745,7 +745,7 @@ Public Class cLog
 
 						Dim cmdSqlCommand As SqlCommand
 
-						If strDBInsert = True Then
+						If blnDBInsert = True Then
 							cmdSqlCommand = New SqlCommand("Logger_Insert", mvarSQLDBConnection)
 							cmdSqlCommand.CommandType = CommandType.StoredProcedure
 							Dim Parameters(4) As SqlParameter
@@ -843,10 +843,10 @@ Public Class cLog
 			' files, nothing is attached. The indexes come from the count passed in, so it
 			' must match the current list.
 			If intRecentFilecount = 1 Then
-				xEmail.AttachFile(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(0).InnerText)
+				xEmail.AttachFile(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(0).InnerText)
 			ElseIf intRecentFilecount >= 2 Then
-				xEmail.AttachFile(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 1).InnerText)
-				xEmail.AttachFile(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 2).InnerText)
+				xEmail.AttachFile(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 1).InnerText)
+				xEmail.AttachFile(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 2).InnerText)
 			End If
 
 			OpenLog()
@@ -919,7 +919,7 @@ Public Class cLog
 		strtmpMessage = strtmpMessage & "<tr><td style='font-family:verdana; font-size:9pt; font-weight:bold;'>Service Pack</td><td style='font-family:verdana; font-size:8pt'>" & mVersion.ServicePack & "</td></tr>"
 
 		Dim strFromEmail As String = ""
-		Dim mNodeList As XmlNodeList = mvarLogFileDOM.SelectNodes("//RecentLogFiles/File")
+		Dim mNodeList As XmlNodeList = mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File")
 		If strFromEmail.Length = 0 Then
 			strFromEmail = "<" & System.Windows.Forms.Application.ProductName.Replace(" ", "") & strAppVersion & "@vendor.example" & ">"
 		End If
@@ -989,7 +989,7 @@ Public Class cLog
 
 		strtmpMessage = strtmpMessage & "</table></body></html>"
 
-		Dim mNodeList As XmlNodeList = mvarLogFileDOM.SelectNodes("//RecentLogFiles/File")
+		Dim mNodeList As XmlNodeList = mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File")
 		If strFromEmail.Length = 0 Then
 			strFromEmail = "<" & System.Windows.Forms.Application.ProductName.Replace(" ", "") & strAppVersion & "@vendor.example" & ">"
 		End If
@@ -1034,11 +1034,11 @@ Public Class cLog
 				MailItem.HTMLBody = msgMail.Body
 
 				If intRecentFilecount = 1 Then
-					MailItem.Attachments.Add(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(0).InnerText)
+					MailItem.Attachments.Add(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(0).InnerText)
 				End If
 				If intRecentFilecount >= 2 Then
-					MailItem.Attachments.Add(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 1).InnerText)
-					MailItem.Attachments.Add(mvarLogFileDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 2).InnerText)
+					MailItem.Attachments.Add(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 1).InnerText)
+					MailItem.Attachments.Add(mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File").Item(intRecentFilecount - 2).InnerText)
 				End If
 
 				MailItem.Display(True)
@@ -1229,7 +1229,7 @@ Public Class cLog
 	''' </summary>
 	Public Function DeleteLogFiles() As Boolean
 		Dim mNodeList As XmlNodeList = Nothing
-		mNodeList = mvarLogFileDOM.SelectNodes("//RecentLogFiles/File")
+		mNodeList = mvarRecentFilesDOM.SelectNodes("//RecentLogFiles/File")
 		' Close the current log so can be deleted
 		CloseLog()
 
@@ -1344,16 +1344,15 @@ Public Class cLog
 	End Function
 
 	''' <summary>
-	''' The parameter hides the field of the same name. log4net is configured only while this
-	''' instance has no logger, and only when neither the connection string nor the Log4Net
-	''' resource is empty; otherwise this returns False. Unlike the other methods, it rethrows
-	''' whatever RaiseError is set to.
+	''' log4net is configured only while this instance has no logger, and only when neither the
+	''' connection string nor the Log4Net resource is empty; otherwise this returns False. Unlike
+	''' the other methods, it rethrows whatever RaiseError is set to.
 	''' </summary>
-	Private Function InitializeLog4Net(ByVal mvarLog4NetSQLConnectionString As String) As Boolean
+	Private Function InitializeLog4Net(ByVal strConnectionString As String) As Boolean
 		Dim blnRetValue As Boolean = False
 		Try
 			' Check Log4Net Instance and ConnectionString is Null then only Create Log4Net configuration instance
-			If (mvarLog4Netlogger Is Nothing) AndAlso (Not String.IsNullOrEmpty(mvarLog4NetSQLConnectionString)) Then
+			If (mvarLog4Netlogger Is Nothing) AndAlso (Not String.IsNullOrEmpty(strConnectionString)) Then
 				' Declare String variable to Hold Log4Net XML Configuration
 				Dim strLog4NetXML As String = ""
 				' XmlConfigurator.Configure sets up log4net's default repository for the whole
@@ -1370,7 +1369,7 @@ Public Class cLog
 						' Only the value attribute of a connectionString element is replaced.
 						' If the resource has no such element, log4net uses whatever
 						' connection the resource itself defines.
-						doc.SelectSingleNode("//connectionString/@value").InnerText = mvarLog4NetSQLConnectionString.Trim
+						doc.SelectSingleNode("//connectionString/@value").InnerText = strConnectionString.Trim
 					End If
 					' Initialize Log4Net Configuration instance with XML object
 					log4net.Config.XmlConfigurator.Configure(doc.DocumentElement)
