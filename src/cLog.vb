@@ -884,9 +884,8 @@ Public Class cLog
 		Dim strAppVersion As String
 
 		'
-		' find the OS version and build
+		' find the application version
 		'
-		mVerInfo = mVersion.Version()
 		mVerInfo = My.Application.Info.Version
 		strAppVersion = mVerInfo.Major.ToString() + "." + mVerInfo.Minor.ToString() & "." & mVerInfo.Build.ToString()
 
@@ -951,9 +950,8 @@ Public Class cLog
 		Dim mVerInfo As System.Version
 		Dim strAppVersion As String
 		'
-		' find the OS version and build
+		' find the application version
 		'
-		mVerInfo = mVersion.Version()
 		mVerInfo = My.Application.Info.Version
 		strAppVersion = mVerInfo.Major.ToString() + "." + mVerInfo.Minor.ToString & "." & mVerInfo.Build.ToString()
 
@@ -1162,9 +1160,7 @@ Public Class cLog
 			If blnLogFileAlreadExist = False Then
 				' Write to the recent files Log Helper
 				RecentFileEntry()
-				Dim AppProduct As String = System.Windows.Forms.Application.ProductVersion
-
-				mvarTextWriterTS.WriteLine("<Log app=" & Chr(34) + System.Windows.Forms.Application.ProductName.Replace(" ", "") & " " & AppProduct & Chr(34) & " xmlns =" + Chr(34) + "http://www.vendor.example/Schema/Vendor/Programs/xmlLogger/Log/Test01/" + Chr(34) + ">")
+				mvarTextWriterTS.WriteLine("<Log app=" & Chr(34) + System.Windows.Forms.Application.ProductName.Replace(" ", "") & " " & System.Windows.Forms.Application.ProductVersion & Chr(34) & " xmlns =" + Chr(34) + "http://www.vendor.example/Schema/Vendor/Programs/xmlLogger/Log/Test01/" + Chr(34) + ">")
 			End If
 
 			' Add the open line
