@@ -1,5 +1,4 @@
-' Jobs 2, 8 and 9: entries in the Logger table of the SQL Server stand-in, read back through
-' SqlClient.
+' Entries in the Logger table of the SQL Server stand-in, read back through SqlClient.
 Public Class DatabaseTests
 	Implements IClassFixture(Of DatabaseTests.SqlServerStarted)
 

@@ -1,4 +1,4 @@
-' Jobs 1, 3 to 7: the log folder, opening, writing, rolling over and closing the XML file.
+' The log folder, opening, writing, rolling over and closing the XML file.
 Public Class LogFileTests
 
 	<Fact>

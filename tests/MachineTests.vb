@@ -1,4 +1,4 @@
-' Jobs 12 and 13: registry look-ups and the clean-up of old log folders.
+' Registry look-ups and the clean-up of old log folders.
 Public Class MachineTests
 
 	<Fact>

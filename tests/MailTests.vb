@@ -1,4 +1,4 @@
-' Jobs 10 and 11: the newest two log files e-mailed to the mail service stand-in.
+' The newest two log files e-mailed to the mail service stand-in.
 Public Class MailTests
 	Implements IClassFixture(Of MailTests.MailServiceStarted)
 
